@@ -30,8 +30,7 @@ Module Module1
         Dim Output_Path As String
 
 
-        Dim T_T As Type = Type.GetTypeFromCLSID(New Guid("0D43FE01-F093-11CF-8940-00A0C9054228"))
-        FSO = Activator.CreateInstance(T_T)
+        FSO = CreateObject("Scripting.FileSystemObject")
         File_Path = Command()
         ' A path with spaces arrives in quotes, which are removed by dropping the first and last
         ' characters.
