@@ -16,10 +16,10 @@ Module Module1
         Dim File_Path As String
         Dim Ext As String
         Dim byteData() As Byte
-        Dim byteCodeS As Byte
-        Dim byteCodeS1 As Byte
-        Dim byteCodeS2 As Byte
-        Dim byteCodeS3 As Byte
+        Dim byteCode As Byte
+        Dim byteCode1 As Byte
+        Dim byteCode2 As Byte
+        Dim byteCode3 As Byte
         Dim DataZ() As Byte
         Dim I As Integer
         Dim FlagS As Boolean
@@ -96,8 +96,8 @@ Module Module1
                     Jj = Jj + 1
                     ' The top bit of every byte is cleared first. After that, CR becomes CR LF,
                     ' bytes 32 to 127 are kept, and all others, LF and tab included, are dropped.
-                    byteCodeS = byteData(Jj) And &H7F
-                    Select Case byteCodeS
+                    byteCode = byteData(Jj) And &H7F
+                    Select Case byteCode
                         Case 13
                             Z1 = Z1 + 1
                             ReDim Preserve DataZ(Z1)
@@ -108,7 +108,7 @@ Module Module1
                         Case Is >= 32
                             Z1 = Z1 + 1
                             ReDim Preserve DataZ(Z1)
-                            DataZ(Z1) = byteCodeS
+                            DataZ(Z1) = byteCode
                     End Select
 
                     Application.DoEvents()
@@ -176,8 +176,8 @@ Module Module1
                 Jj = 1
                 FlagS = False
                 Do While Jj <= byteData.Length - 1
-                    byteCodeS = byteData(Jj)
-                    Select Case byteCodeS
+                    byteCode = byteData(Jj)
+                    Select Case byteCode
                         Case 10
                             FlagS = True
                             Exit Do
@@ -264,44 +264,44 @@ Module Module1
                     ' Lookahead bytes past the end read as 0. Zero is neither CR nor LF, so a
                     ' break at the end of the file is never paired with bytes that do not exist.
                     If Jj = byteData.Length - 1 Then
-                        byteCodeS = byteData(Jj)
-                        byteCodeS1 = 0
-                        byteCodeS2 = 0
-                        byteCodeS3 = 0
+                        byteCode = byteData(Jj)
+                        byteCode1 = 0
+                        byteCode2 = 0
+                        byteCode3 = 0
                     ElseIf Jj + 1 = byteData.Length - 1 Then
-                        byteCodeS = byteData(Jj)
-                        byteCodeS1 = byteData(Jj + 1)
-                        byteCodeS2 = 0
-                        byteCodeS3 = 0
+                        byteCode = byteData(Jj)
+                        byteCode1 = byteData(Jj + 1)
+                        byteCode2 = 0
+                        byteCode3 = 0
                     ElseIf Jj + 2 = byteData.Length - 1 Then
-                        byteCodeS = byteData(Jj)
-                        byteCodeS1 = byteData(Jj + 1)
-                        byteCodeS2 = byteData(Jj + 2)
-                        byteCodeS3 = 0
+                        byteCode = byteData(Jj)
+                        byteCode1 = byteData(Jj + 1)
+                        byteCode2 = byteData(Jj + 2)
+                        byteCode3 = 0
                     Else
-                        byteCodeS = byteData(Jj)
-                        byteCodeS1 = byteData(Jj + 1)
-                        byteCodeS2 = byteData(Jj + 2)
-                        byteCodeS3 = byteData(Jj + 3)
+                        byteCode = byteData(Jj)
+                        byteCode1 = byteData(Jj + 1)
+                        byteCode2 = byteData(Jj + 2)
+                        byteCode3 = byteData(Jj + 3)
                     End If
 
                     ' Dropped control bytes do not set FlagS.
-                    If byteCodeS < 32 And byteCodeS <> 13 And byteCodeS <> 10 And byteCodeS <> 9 Then
+                    If byteCode < 32 And byteCode <> 13 And byteCode <> 10 And byteCode <> 9 Then
 
                         Jj = Jj + 1
 
-                    ElseIf byteCodeS = 10 Then
+                    ElseIf byteCode = 10 Then
 
                         ' A run of up to four LFs becomes the same number of CR LF pairs, and
                         ' longer runs continue on the next pass. If the run ends in a CR, the LFs
                         ' and that CR together yield a single CR LF and set FlagS. For example, LF
                         ' LF CR becomes one CR LF.
                         Jj = Jj + 1
-                        If byteCodeS1 = 10 Then
+                        If byteCode1 = 10 Then
                             Jj = Jj + 1
-                            If byteCodeS2 = 10 Then
+                            If byteCode2 = 10 Then
                                 Jj = Jj + 1
-                                If byteCodeS3 = 10 Then
+                                If byteCode3 = 10 Then
                                     Jj = Jj + 1
                                     For I = 1 To 4
                                         Z1 = Z1 + 1
@@ -311,7 +311,7 @@ Module Module1
                                         ReDim Preserve DataZ(Z1)
                                         DataZ(Z1) = 10
                                     Next I
-                                ElseIf byteCodeS3 = 13 Then
+                                ElseIf byteCode3 = 13 Then
                                     FlagS = True
                                     Jj = Jj + 1
                                     Z1 = Z1 + 1
@@ -330,7 +330,7 @@ Module Module1
                                         DataZ(Z1) = 10
                                     Next I
                                 End If
-                            ElseIf byteCodeS2 = 13 Then
+                            ElseIf byteCode2 = 13 Then
                                 FlagS = True
                                 Jj = Jj + 1
                                 Z1 = Z1 + 1
@@ -349,7 +349,7 @@ Module Module1
                                     DataZ(Z1) = 10
                                 Next I
                             End If
-                        ElseIf byteCodeS1 = 13 Then
+                        ElseIf byteCode1 = 13 Then
                             FlagS = True
                             Jj = Jj + 1
                             Z1 = Z1 + 1
@@ -367,18 +367,18 @@ Module Module1
                             DataZ(Z1) = 10
                         End If
 
-                    ElseIf byteCodeS = 13 Then
+                    ElseIf byteCode = 13 Then
 
                         ' A run of up to four CRs becomes that many CR LF pairs, and CR LF stays
                         ' one pair. If a run of two or more CRs ends in LF, the run and that LF
                         ' yield a single CR LF and set FlagS. For example, CR CR LF becomes one CR
                         ' LF.
                         Jj = Jj + 1
-                        If byteCodeS1 = 13 Then
+                        If byteCode1 = 13 Then
                             Jj = Jj + 1
-                            If byteCodeS2 = 13 Then
+                            If byteCode2 = 13 Then
                                 Jj = Jj + 1
-                                If byteCodeS3 = 13 Then
+                                If byteCode3 = 13 Then
                                     Jj = Jj + 1
                                     For I = 1 To 4
                                         Z1 = Z1 + 1
@@ -388,7 +388,7 @@ Module Module1
                                         ReDim Preserve DataZ(Z1)
                                         DataZ(Z1) = 10
                                     Next I
-                                ElseIf byteCodeS3 = 10 Then
+                                ElseIf byteCode3 = 10 Then
                                     FlagS = True
                                     Jj = Jj + 1
                                     Z1 = Z1 + 1
@@ -407,7 +407,7 @@ Module Module1
                                         DataZ(Z1) = 10
                                     Next I
                                 End If
-                            ElseIf byteCodeS2 = 10 Then
+                            ElseIf byteCode2 = 10 Then
                                 FlagS = True
                                 Jj = Jj + 1
                                 Z1 = Z1 + 1
@@ -426,7 +426,7 @@ Module Module1
                                     DataZ(Z1) = 10
                                 Next I
                             End If
-                        ElseIf byteCodeS1 = 10 Then
+                        ElseIf byteCode1 = 10 Then
                             Jj = Jj + 1
                             Z1 = Z1 + 1
                             ReDim Preserve DataZ(Z1)
