@@ -20,7 +20,7 @@ Module Module1
         Dim byteCode1 As Byte
         Dim byteCode2 As Byte
         Dim byteCode3 As Byte
-        Dim DataZ() As Byte
+        Dim Output_Data() As Byte
         Dim I As Integer
         Dim FlagS As Boolean
         Dim Jj As Long
@@ -88,7 +88,7 @@ Module Module1
 
                 Jj = 0
                 Z1 = 0
-                ReDim DataZ(0)
+                ReDim Output_Data(0)
 
                 ' Jj is raised before use, so indices 1 to Length - 1 are read. An empty .edl file
                 ' yields an empty output.
@@ -100,15 +100,15 @@ Module Module1
                     Select Case byteCode
                         Case 13
                             Z1 = Z1 + 1
-                            ReDim Preserve DataZ(Z1)
-                            DataZ(Z1) = 13
+                            ReDim Preserve Output_Data(Z1)
+                            Output_Data(Z1) = 13
                             Z1 = Z1 + 1
-                            ReDim Preserve DataZ(Z1)
-                            DataZ(Z1) = 10
+                            ReDim Preserve Output_Data(Z1)
+                            Output_Data(Z1) = 10
                         Case Is >= 32
                             Z1 = Z1 + 1
-                            ReDim Preserve DataZ(Z1)
-                            DataZ(Z1) = byteCode
+                            ReDim Preserve Output_Data(Z1)
+                            Output_Data(Z1) = byteCode
                     End Select
 
                     Application.DoEvents()
@@ -118,9 +118,9 @@ Module Module1
                 ' "list.edl.txt".
                 Output_Path = File_Path & ".txt"
                 Using Fs As New IO.FileStream(Output_Path, IO.FileMode.Create, IO.FileAccess.Write)
-                    ' DataZ is also 1-based with slot 0 unused, so the write starts at offset 1
+                    ' Output_Data is also 1-based with slot 0 unused, so the write starts at offset 1
                     ' and takes Length - 1 bytes. An empty result writes a zero-byte file.
-                    Fs.Write(DataZ, 1, DataZ.Length - 1)
+                    Fs.Write(Output_Data, 1, Output_Data.Length - 1)
                 End Using
 
             Case ".txt", ".TXT", ".cap", ".CAP"
@@ -211,34 +211,34 @@ Module Module1
                 ' becomes A CR LF B CR LF C.
                 Jj = 1
                 Z1 = 0
-                ReDim DataZ(0)
+                ReDim Output_Data(0)
 
 
                 Do While Jj <= byteData.Length - 1
                     Select Case byteData(Jj)
                         Case 10
                             Z1 = Z1 + 1
-                            ReDim Preserve DataZ(Z1)
-                            DataZ(Z1) = 13
+                            ReDim Preserve Output_Data(Z1)
+                            Output_Data(Z1) = 13
                             Z1 = Z1 + 1
-                            ReDim Preserve DataZ(Z1)
-                            DataZ(Z1) = 10
+                            ReDim Preserve Output_Data(Z1)
+                            Output_Data(Z1) = 10
                             Jj = Jj + 1
                         Case 13
                             If Jj + 1 <= byteData.Length - 1 AndAlso byteData(Jj + 1) = 10 Then
                                 Jj = Jj + 1
                             End If
                             Z1 = Z1 + 1
-                            ReDim Preserve DataZ(Z1)
-                            DataZ(Z1) = 13
+                            ReDim Preserve Output_Data(Z1)
+                            Output_Data(Z1) = 13
                             Z1 = Z1 + 1
-                            ReDim Preserve DataZ(Z1)
-                            DataZ(Z1) = 10
+                            ReDim Preserve Output_Data(Z1)
+                            Output_Data(Z1) = 10
                             Jj = Jj + 1
                         Case Else
                             Z1 = Z1 + 1
-                            ReDim Preserve DataZ(Z1)
-                            DataZ(Z1) = byteData(Jj)
+                            ReDim Preserve Output_Data(Z1)
+                            Output_Data(Z1) = byteData(Jj)
                             Jj = Jj + 1
                     End Select
 
@@ -246,7 +246,7 @@ Module Module1
                 Loop
 
                 Using Fs As New IO.FileStream(Output_Path & "_TEC" & Ext, IO.FileMode.Create, IO.FileAccess.Write)
-                    Fs.Write(DataZ, 1, DataZ.Length - 1)
+                    Fs.Write(Output_Data, 1, Output_Data.Length - 1)
                 End Using
 
                 ' The _PRO pass drops control bytes other than tab, CR and LF, and rewrites line
@@ -256,7 +256,7 @@ Module Module1
 
                 Jj = 1
                 Z1 = 0
-                ReDim DataZ(0)
+                ReDim Output_Data(0)
 
 
                 Do While Jj <= byteData.Length - 1
@@ -305,66 +305,66 @@ Module Module1
                                     Jj = Jj + 1
                                     For I = 1 To 4
                                         Z1 = Z1 + 1
-                                        ReDim Preserve DataZ(Z1)
-                                        DataZ(Z1) = 13
+                                        ReDim Preserve Output_Data(Z1)
+                                        Output_Data(Z1) = 13
                                         Z1 = Z1 + 1
-                                        ReDim Preserve DataZ(Z1)
-                                        DataZ(Z1) = 10
+                                        ReDim Preserve Output_Data(Z1)
+                                        Output_Data(Z1) = 10
                                     Next I
                                 ElseIf byteCode3 = 13 Then
                                     FlagS = True
                                     Jj = Jj + 1
                                     Z1 = Z1 + 1
-                                    ReDim Preserve DataZ(Z1)
-                                    DataZ(Z1) = 13
+                                    ReDim Preserve Output_Data(Z1)
+                                    Output_Data(Z1) = 13
                                     Z1 = Z1 + 1
-                                    ReDim Preserve DataZ(Z1)
-                                    DataZ(Z1) = 10
+                                    ReDim Preserve Output_Data(Z1)
+                                    Output_Data(Z1) = 10
                                 Else
                                     For I = 1 To 3
                                         Z1 = Z1 + 1
-                                        ReDim Preserve DataZ(Z1)
-                                        DataZ(Z1) = 13
+                                        ReDim Preserve Output_Data(Z1)
+                                        Output_Data(Z1) = 13
                                         Z1 = Z1 + 1
-                                        ReDim Preserve DataZ(Z1)
-                                        DataZ(Z1) = 10
+                                        ReDim Preserve Output_Data(Z1)
+                                        Output_Data(Z1) = 10
                                     Next I
                                 End If
                             ElseIf byteCode2 = 13 Then
                                 FlagS = True
                                 Jj = Jj + 1
                                 Z1 = Z1 + 1
-                                ReDim Preserve DataZ(Z1)
-                                DataZ(Z1) = 13
+                                ReDim Preserve Output_Data(Z1)
+                                Output_Data(Z1) = 13
                                 Z1 = Z1 + 1
-                                ReDim Preserve DataZ(Z1)
-                                DataZ(Z1) = 10
+                                ReDim Preserve Output_Data(Z1)
+                                Output_Data(Z1) = 10
                             Else
                                 For I = 1 To 2
                                     Z1 = Z1 + 1
-                                    ReDim Preserve DataZ(Z1)
-                                    DataZ(Z1) = 13
+                                    ReDim Preserve Output_Data(Z1)
+                                    Output_Data(Z1) = 13
                                     Z1 = Z1 + 1
-                                    ReDim Preserve DataZ(Z1)
-                                    DataZ(Z1) = 10
+                                    ReDim Preserve Output_Data(Z1)
+                                    Output_Data(Z1) = 10
                                 Next I
                             End If
                         ElseIf byteCode1 = 13 Then
                             FlagS = True
                             Jj = Jj + 1
                             Z1 = Z1 + 1
-                            ReDim Preserve DataZ(Z1)
-                            DataZ(Z1) = 13
+                            ReDim Preserve Output_Data(Z1)
+                            Output_Data(Z1) = 13
                             Z1 = Z1 + 1
-                            ReDim Preserve DataZ(Z1)
-                            DataZ(Z1) = 10
+                            ReDim Preserve Output_Data(Z1)
+                            Output_Data(Z1) = 10
                         Else
                             Z1 = Z1 + 1
-                            ReDim Preserve DataZ(Z1)
-                            DataZ(Z1) = 13
+                            ReDim Preserve Output_Data(Z1)
+                            Output_Data(Z1) = 13
                             Z1 = Z1 + 1
-                            ReDim Preserve DataZ(Z1)
-                            DataZ(Z1) = 10
+                            ReDim Preserve Output_Data(Z1)
+                            Output_Data(Z1) = 10
                         End If
 
                     ElseIf byteCode = 13 Then
@@ -382,70 +382,70 @@ Module Module1
                                     Jj = Jj + 1
                                     For I = 1 To 4
                                         Z1 = Z1 + 1
-                                        ReDim Preserve DataZ(Z1)
-                                        DataZ(Z1) = 13
+                                        ReDim Preserve Output_Data(Z1)
+                                        Output_Data(Z1) = 13
                                         Z1 = Z1 + 1
-                                        ReDim Preserve DataZ(Z1)
-                                        DataZ(Z1) = 10
+                                        ReDim Preserve Output_Data(Z1)
+                                        Output_Data(Z1) = 10
                                     Next I
                                 ElseIf byteCode3 = 10 Then
                                     FlagS = True
                                     Jj = Jj + 1
                                     Z1 = Z1 + 1
-                                    ReDim Preserve DataZ(Z1)
-                                    DataZ(Z1) = 13
+                                    ReDim Preserve Output_Data(Z1)
+                                    Output_Data(Z1) = 13
                                     Z1 = Z1 + 1
-                                    ReDim Preserve DataZ(Z1)
-                                    DataZ(Z1) = 10
+                                    ReDim Preserve Output_Data(Z1)
+                                    Output_Data(Z1) = 10
                                 Else
                                     For I = 1 To 3
                                         Z1 = Z1 + 1
-                                        ReDim Preserve DataZ(Z1)
-                                        DataZ(Z1) = 13
+                                        ReDim Preserve Output_Data(Z1)
+                                        Output_Data(Z1) = 13
                                         Z1 = Z1 + 1
-                                        ReDim Preserve DataZ(Z1)
-                                        DataZ(Z1) = 10
+                                        ReDim Preserve Output_Data(Z1)
+                                        Output_Data(Z1) = 10
                                     Next I
                                 End If
                             ElseIf byteCode2 = 10 Then
                                 FlagS = True
                                 Jj = Jj + 1
                                 Z1 = Z1 + 1
-                                ReDim Preserve DataZ(Z1)
-                                DataZ(Z1) = 13
+                                ReDim Preserve Output_Data(Z1)
+                                Output_Data(Z1) = 13
                                 Z1 = Z1 + 1
-                                ReDim Preserve DataZ(Z1)
-                                DataZ(Z1) = 10
+                                ReDim Preserve Output_Data(Z1)
+                                Output_Data(Z1) = 10
                             Else
                                 For I = 1 To 2
                                     Z1 = Z1 + 1
-                                    ReDim Preserve DataZ(Z1)
-                                    DataZ(Z1) = 13
+                                    ReDim Preserve Output_Data(Z1)
+                                    Output_Data(Z1) = 13
                                     Z1 = Z1 + 1
-                                    ReDim Preserve DataZ(Z1)
-                                    DataZ(Z1) = 10
+                                    ReDim Preserve Output_Data(Z1)
+                                    Output_Data(Z1) = 10
                                 Next I
                             End If
                         ElseIf byteCode1 = 10 Then
                             Jj = Jj + 1
                             Z1 = Z1 + 1
-                            ReDim Preserve DataZ(Z1)
-                            DataZ(Z1) = 13
+                            ReDim Preserve Output_Data(Z1)
+                            Output_Data(Z1) = 13
                             Z1 = Z1 + 1
-                            ReDim Preserve DataZ(Z1)
-                            DataZ(Z1) = 10
+                            ReDim Preserve Output_Data(Z1)
+                            Output_Data(Z1) = 10
                         Else
                             Z1 = Z1 + 1
-                            ReDim Preserve DataZ(Z1)
-                            DataZ(Z1) = 13
+                            ReDim Preserve Output_Data(Z1)
+                            Output_Data(Z1) = 13
                             Z1 = Z1 + 1
-                            ReDim Preserve DataZ(Z1)
-                            DataZ(Z1) = 10
+                            ReDim Preserve Output_Data(Z1)
+                            Output_Data(Z1) = 10
                         End If
                     Else
                         Z1 = Z1 + 1
-                        ReDim Preserve DataZ(Z1)
-                        DataZ(Z1) = byteData(Jj)
+                        ReDim Preserve Output_Data(Z1)
+                        Output_Data(Z1) = byteData(Jj)
                         Jj = Jj + 1
 
                     End If
@@ -458,7 +458,7 @@ Module Module1
                 ' no _PRO copy.
                 If FlagS = True Then
                     Using Fs As New IO.FileStream(Output_Path & "_PRO" & Ext, IO.FileMode.Create, IO.FileAccess.Write)
-                        Fs.Write(DataZ, 1, DataZ.Length - 1)
+                        Fs.Write(Output_Data, 1, Output_Data.Length - 1)
                     End Using
                 End If
 
