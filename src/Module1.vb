@@ -23,8 +23,8 @@ Module Module1
         Dim Output_Data() As Byte
         Dim I As Integer
         Dim FlagS As Boolean
-        Dim Jj As Long
-        Dim Z1 As Long
+        Dim Read_Pos As Long
+        Dim Write_Pos As Long
         Dim ShellObj As Object
         Dim MyShortcut As Object
         Dim Output_Path As String
@@ -86,29 +86,29 @@ Module Module1
         Select Case Ext
             Case ".edl", ".EDL"
 
-                Jj = 0
-                Z1 = 0
+                Read_Pos = 0
+                Write_Pos = 0
                 ReDim Output_Data(0)
 
-                ' Jj is raised before use, so indices 1 to Length - 1 are read. An empty .edl file
+                ' Read_Pos is raised before use, so indices 1 to Length - 1 are read. An empty .edl file
                 ' yields an empty output.
-                Do While Jj < byteData.Length - 1
-                    Jj = Jj + 1
+                Do While Read_Pos < byteData.Length - 1
+                    Read_Pos = Read_Pos + 1
                     ' The top bit of every byte is cleared first. After that, CR becomes CR LF,
                     ' bytes 32 to 127 are kept, and all others, LF and tab included, are dropped.
-                    byteCode = byteData(Jj) And &H7F
+                    byteCode = byteData(Read_Pos) And &H7F
                     Select Case byteCode
                         Case 13
-                            Z1 = Z1 + 1
-                            ReDim Preserve Output_Data(Z1)
-                            Output_Data(Z1) = 13
-                            Z1 = Z1 + 1
-                            ReDim Preserve Output_Data(Z1)
-                            Output_Data(Z1) = 10
+                            Write_Pos = Write_Pos + 1
+                            ReDim Preserve Output_Data(Write_Pos)
+                            Output_Data(Write_Pos) = 13
+                            Write_Pos = Write_Pos + 1
+                            ReDim Preserve Output_Data(Write_Pos)
+                            Output_Data(Write_Pos) = 10
                         Case Is >= 32
-                            Z1 = Z1 + 1
-                            ReDim Preserve Output_Data(Z1)
-                            Output_Data(Z1) = byteCode
+                            Write_Pos = Write_Pos + 1
+                            ReDim Preserve Output_Data(Write_Pos)
+                            Output_Data(Write_Pos) = byteCode
                     End Select
 
                     Application.DoEvents()
@@ -173,10 +173,10 @@ Module Module1
                 ' This scans for anything to fix: a lone LF, a CR not followed by LF, or a control
                 ' byte other than tab. CR LF pairs are skipped as a unit. DEL and bytes 128 to 255
                 ' are accepted.
-                Jj = 1
+                Read_Pos = 1
                 FlagS = False
-                Do While Jj <= byteData.Length - 1
-                    byteCode = byteData(Jj)
+                Do While Read_Pos <= byteData.Length - 1
+                    byteCode = byteData(Read_Pos)
                     Select Case byteCode
                         Case 10
                             FlagS = True
@@ -184,8 +184,8 @@ Module Module1
                         Case 13
                             ' AndAlso stops the lookahead at the last byte, so a CR at the end of
                             ' the file counts as a lone CR.
-                            If Jj + 1 <= byteData.Length - 1 AndAlso byteData(Jj + 1) = 10 Then
-                                Jj = Jj + 1
+                            If Read_Pos + 1 <= byteData.Length - 1 AndAlso byteData(Read_Pos + 1) = 10 Then
+                                Read_Pos = Read_Pos + 1
                             Else
                                 FlagS = True
                                 Exit Do
@@ -195,7 +195,7 @@ Module Module1
                             FlagS = True
                             Exit Do
                     End Select
-                    Jj = Jj + 1
+                    Read_Pos = Read_Pos + 1
                 Loop
 
                 ' When nothing needs fixing, the run ends here with no output and no sound. Any
@@ -209,37 +209,37 @@ Module Module1
                 ' In the _TEC pass, each LF, lone CR and CR LF becomes one CR LF, and every other
                 ' byte, control bytes included, is copied unchanged. For example, A CR B LF C
                 ' becomes A CR LF B CR LF C.
-                Jj = 1
-                Z1 = 0
+                Read_Pos = 1
+                Write_Pos = 0
                 ReDim Output_Data(0)
 
 
-                Do While Jj <= byteData.Length - 1
-                    Select Case byteData(Jj)
+                Do While Read_Pos <= byteData.Length - 1
+                    Select Case byteData(Read_Pos)
                         Case 10
-                            Z1 = Z1 + 1
-                            ReDim Preserve Output_Data(Z1)
-                            Output_Data(Z1) = 13
-                            Z1 = Z1 + 1
-                            ReDim Preserve Output_Data(Z1)
-                            Output_Data(Z1) = 10
-                            Jj = Jj + 1
+                            Write_Pos = Write_Pos + 1
+                            ReDim Preserve Output_Data(Write_Pos)
+                            Output_Data(Write_Pos) = 13
+                            Write_Pos = Write_Pos + 1
+                            ReDim Preserve Output_Data(Write_Pos)
+                            Output_Data(Write_Pos) = 10
+                            Read_Pos = Read_Pos + 1
                         Case 13
-                            If Jj + 1 <= byteData.Length - 1 AndAlso byteData(Jj + 1) = 10 Then
-                                Jj = Jj + 1
+                            If Read_Pos + 1 <= byteData.Length - 1 AndAlso byteData(Read_Pos + 1) = 10 Then
+                                Read_Pos = Read_Pos + 1
                             End If
-                            Z1 = Z1 + 1
-                            ReDim Preserve Output_Data(Z1)
-                            Output_Data(Z1) = 13
-                            Z1 = Z1 + 1
-                            ReDim Preserve Output_Data(Z1)
-                            Output_Data(Z1) = 10
-                            Jj = Jj + 1
+                            Write_Pos = Write_Pos + 1
+                            ReDim Preserve Output_Data(Write_Pos)
+                            Output_Data(Write_Pos) = 13
+                            Write_Pos = Write_Pos + 1
+                            ReDim Preserve Output_Data(Write_Pos)
+                            Output_Data(Write_Pos) = 10
+                            Read_Pos = Read_Pos + 1
                         Case Else
-                            Z1 = Z1 + 1
-                            ReDim Preserve Output_Data(Z1)
-                            Output_Data(Z1) = byteData(Jj)
-                            Jj = Jj + 1
+                            Write_Pos = Write_Pos + 1
+                            ReDim Preserve Output_Data(Write_Pos)
+                            Output_Data(Write_Pos) = byteData(Read_Pos)
+                            Read_Pos = Read_Pos + 1
                     End Select
 
                     Application.DoEvents()
@@ -254,41 +254,41 @@ Module Module1
                 ' mixed-order break was found.
                 FlagS = False
 
-                Jj = 1
-                Z1 = 0
+                Read_Pos = 1
+                Write_Pos = 0
                 ReDim Output_Data(0)
 
 
-                Do While Jj <= byteData.Length - 1
+                Do While Read_Pos <= byteData.Length - 1
 
                     ' Lookahead bytes past the end read as 0. Zero is neither CR nor LF, so a
                     ' break at the end of the file is never paired with bytes that do not exist.
-                    If Jj = byteData.Length - 1 Then
-                        byteCode = byteData(Jj)
+                    If Read_Pos = byteData.Length - 1 Then
+                        byteCode = byteData(Read_Pos)
                         byteCode1 = 0
                         byteCode2 = 0
                         byteCode3 = 0
-                    ElseIf Jj + 1 = byteData.Length - 1 Then
-                        byteCode = byteData(Jj)
-                        byteCode1 = byteData(Jj + 1)
+                    ElseIf Read_Pos + 1 = byteData.Length - 1 Then
+                        byteCode = byteData(Read_Pos)
+                        byteCode1 = byteData(Read_Pos + 1)
                         byteCode2 = 0
                         byteCode3 = 0
-                    ElseIf Jj + 2 = byteData.Length - 1 Then
-                        byteCode = byteData(Jj)
-                        byteCode1 = byteData(Jj + 1)
-                        byteCode2 = byteData(Jj + 2)
+                    ElseIf Read_Pos + 2 = byteData.Length - 1 Then
+                        byteCode = byteData(Read_Pos)
+                        byteCode1 = byteData(Read_Pos + 1)
+                        byteCode2 = byteData(Read_Pos + 2)
                         byteCode3 = 0
                     Else
-                        byteCode = byteData(Jj)
-                        byteCode1 = byteData(Jj + 1)
-                        byteCode2 = byteData(Jj + 2)
-                        byteCode3 = byteData(Jj + 3)
+                        byteCode = byteData(Read_Pos)
+                        byteCode1 = byteData(Read_Pos + 1)
+                        byteCode2 = byteData(Read_Pos + 2)
+                        byteCode3 = byteData(Read_Pos + 3)
                     End If
 
                     ' Dropped control bytes do not set FlagS.
                     If byteCode < 32 And byteCode <> 13 And byteCode <> 10 And byteCode <> 9 Then
 
-                        Jj = Jj + 1
+                        Read_Pos = Read_Pos + 1
 
                     ElseIf byteCode = 10 Then
 
@@ -296,75 +296,75 @@ Module Module1
                         ' longer runs continue on the next pass. If the run ends in a CR, the LFs
                         ' and that CR together yield a single CR LF and set FlagS. For example, LF
                         ' LF CR becomes one CR LF.
-                        Jj = Jj + 1
+                        Read_Pos = Read_Pos + 1
                         If byteCode1 = 10 Then
-                            Jj = Jj + 1
+                            Read_Pos = Read_Pos + 1
                             If byteCode2 = 10 Then
-                                Jj = Jj + 1
+                                Read_Pos = Read_Pos + 1
                                 If byteCode3 = 10 Then
-                                    Jj = Jj + 1
+                                    Read_Pos = Read_Pos + 1
                                     For I = 1 To 4
-                                        Z1 = Z1 + 1
-                                        ReDim Preserve Output_Data(Z1)
-                                        Output_Data(Z1) = 13
-                                        Z1 = Z1 + 1
-                                        ReDim Preserve Output_Data(Z1)
-                                        Output_Data(Z1) = 10
+                                        Write_Pos = Write_Pos + 1
+                                        ReDim Preserve Output_Data(Write_Pos)
+                                        Output_Data(Write_Pos) = 13
+                                        Write_Pos = Write_Pos + 1
+                                        ReDim Preserve Output_Data(Write_Pos)
+                                        Output_Data(Write_Pos) = 10
                                     Next I
                                 ElseIf byteCode3 = 13 Then
                                     FlagS = True
-                                    Jj = Jj + 1
-                                    Z1 = Z1 + 1
-                                    ReDim Preserve Output_Data(Z1)
-                                    Output_Data(Z1) = 13
-                                    Z1 = Z1 + 1
-                                    ReDim Preserve Output_Data(Z1)
-                                    Output_Data(Z1) = 10
+                                    Read_Pos = Read_Pos + 1
+                                    Write_Pos = Write_Pos + 1
+                                    ReDim Preserve Output_Data(Write_Pos)
+                                    Output_Data(Write_Pos) = 13
+                                    Write_Pos = Write_Pos + 1
+                                    ReDim Preserve Output_Data(Write_Pos)
+                                    Output_Data(Write_Pos) = 10
                                 Else
                                     For I = 1 To 3
-                                        Z1 = Z1 + 1
-                                        ReDim Preserve Output_Data(Z1)
-                                        Output_Data(Z1) = 13
-                                        Z1 = Z1 + 1
-                                        ReDim Preserve Output_Data(Z1)
-                                        Output_Data(Z1) = 10
+                                        Write_Pos = Write_Pos + 1
+                                        ReDim Preserve Output_Data(Write_Pos)
+                                        Output_Data(Write_Pos) = 13
+                                        Write_Pos = Write_Pos + 1
+                                        ReDim Preserve Output_Data(Write_Pos)
+                                        Output_Data(Write_Pos) = 10
                                     Next I
                                 End If
                             ElseIf byteCode2 = 13 Then
                                 FlagS = True
-                                Jj = Jj + 1
-                                Z1 = Z1 + 1
-                                ReDim Preserve Output_Data(Z1)
-                                Output_Data(Z1) = 13
-                                Z1 = Z1 + 1
-                                ReDim Preserve Output_Data(Z1)
-                                Output_Data(Z1) = 10
+                                Read_Pos = Read_Pos + 1
+                                Write_Pos = Write_Pos + 1
+                                ReDim Preserve Output_Data(Write_Pos)
+                                Output_Data(Write_Pos) = 13
+                                Write_Pos = Write_Pos + 1
+                                ReDim Preserve Output_Data(Write_Pos)
+                                Output_Data(Write_Pos) = 10
                             Else
                                 For I = 1 To 2
-                                    Z1 = Z1 + 1
-                                    ReDim Preserve Output_Data(Z1)
-                                    Output_Data(Z1) = 13
-                                    Z1 = Z1 + 1
-                                    ReDim Preserve Output_Data(Z1)
-                                    Output_Data(Z1) = 10
+                                    Write_Pos = Write_Pos + 1
+                                    ReDim Preserve Output_Data(Write_Pos)
+                                    Output_Data(Write_Pos) = 13
+                                    Write_Pos = Write_Pos + 1
+                                    ReDim Preserve Output_Data(Write_Pos)
+                                    Output_Data(Write_Pos) = 10
                                 Next I
                             End If
                         ElseIf byteCode1 = 13 Then
                             FlagS = True
-                            Jj = Jj + 1
-                            Z1 = Z1 + 1
-                            ReDim Preserve Output_Data(Z1)
-                            Output_Data(Z1) = 13
-                            Z1 = Z1 + 1
-                            ReDim Preserve Output_Data(Z1)
-                            Output_Data(Z1) = 10
+                            Read_Pos = Read_Pos + 1
+                            Write_Pos = Write_Pos + 1
+                            ReDim Preserve Output_Data(Write_Pos)
+                            Output_Data(Write_Pos) = 13
+                            Write_Pos = Write_Pos + 1
+                            ReDim Preserve Output_Data(Write_Pos)
+                            Output_Data(Write_Pos) = 10
                         Else
-                            Z1 = Z1 + 1
-                            ReDim Preserve Output_Data(Z1)
-                            Output_Data(Z1) = 13
-                            Z1 = Z1 + 1
-                            ReDim Preserve Output_Data(Z1)
-                            Output_Data(Z1) = 10
+                            Write_Pos = Write_Pos + 1
+                            ReDim Preserve Output_Data(Write_Pos)
+                            Output_Data(Write_Pos) = 13
+                            Write_Pos = Write_Pos + 1
+                            ReDim Preserve Output_Data(Write_Pos)
+                            Output_Data(Write_Pos) = 10
                         End If
 
                     ElseIf byteCode = 13 Then
@@ -373,80 +373,80 @@ Module Module1
                         ' one pair. If a run of two or more CRs ends in LF, the run and that LF
                         ' yield a single CR LF and set FlagS. For example, CR CR LF becomes one CR
                         ' LF.
-                        Jj = Jj + 1
+                        Read_Pos = Read_Pos + 1
                         If byteCode1 = 13 Then
-                            Jj = Jj + 1
+                            Read_Pos = Read_Pos + 1
                             If byteCode2 = 13 Then
-                                Jj = Jj + 1
+                                Read_Pos = Read_Pos + 1
                                 If byteCode3 = 13 Then
-                                    Jj = Jj + 1
+                                    Read_Pos = Read_Pos + 1
                                     For I = 1 To 4
-                                        Z1 = Z1 + 1
-                                        ReDim Preserve Output_Data(Z1)
-                                        Output_Data(Z1) = 13
-                                        Z1 = Z1 + 1
-                                        ReDim Preserve Output_Data(Z1)
-                                        Output_Data(Z1) = 10
+                                        Write_Pos = Write_Pos + 1
+                                        ReDim Preserve Output_Data(Write_Pos)
+                                        Output_Data(Write_Pos) = 13
+                                        Write_Pos = Write_Pos + 1
+                                        ReDim Preserve Output_Data(Write_Pos)
+                                        Output_Data(Write_Pos) = 10
                                     Next I
                                 ElseIf byteCode3 = 10 Then
                                     FlagS = True
-                                    Jj = Jj + 1
-                                    Z1 = Z1 + 1
-                                    ReDim Preserve Output_Data(Z1)
-                                    Output_Data(Z1) = 13
-                                    Z1 = Z1 + 1
-                                    ReDim Preserve Output_Data(Z1)
-                                    Output_Data(Z1) = 10
+                                    Read_Pos = Read_Pos + 1
+                                    Write_Pos = Write_Pos + 1
+                                    ReDim Preserve Output_Data(Write_Pos)
+                                    Output_Data(Write_Pos) = 13
+                                    Write_Pos = Write_Pos + 1
+                                    ReDim Preserve Output_Data(Write_Pos)
+                                    Output_Data(Write_Pos) = 10
                                 Else
                                     For I = 1 To 3
-                                        Z1 = Z1 + 1
-                                        ReDim Preserve Output_Data(Z1)
-                                        Output_Data(Z1) = 13
-                                        Z1 = Z1 + 1
-                                        ReDim Preserve Output_Data(Z1)
-                                        Output_Data(Z1) = 10
+                                        Write_Pos = Write_Pos + 1
+                                        ReDim Preserve Output_Data(Write_Pos)
+                                        Output_Data(Write_Pos) = 13
+                                        Write_Pos = Write_Pos + 1
+                                        ReDim Preserve Output_Data(Write_Pos)
+                                        Output_Data(Write_Pos) = 10
                                     Next I
                                 End If
                             ElseIf byteCode2 = 10 Then
                                 FlagS = True
-                                Jj = Jj + 1
-                                Z1 = Z1 + 1
-                                ReDim Preserve Output_Data(Z1)
-                                Output_Data(Z1) = 13
-                                Z1 = Z1 + 1
-                                ReDim Preserve Output_Data(Z1)
-                                Output_Data(Z1) = 10
+                                Read_Pos = Read_Pos + 1
+                                Write_Pos = Write_Pos + 1
+                                ReDim Preserve Output_Data(Write_Pos)
+                                Output_Data(Write_Pos) = 13
+                                Write_Pos = Write_Pos + 1
+                                ReDim Preserve Output_Data(Write_Pos)
+                                Output_Data(Write_Pos) = 10
                             Else
                                 For I = 1 To 2
-                                    Z1 = Z1 + 1
-                                    ReDim Preserve Output_Data(Z1)
-                                    Output_Data(Z1) = 13
-                                    Z1 = Z1 + 1
-                                    ReDim Preserve Output_Data(Z1)
-                                    Output_Data(Z1) = 10
+                                    Write_Pos = Write_Pos + 1
+                                    ReDim Preserve Output_Data(Write_Pos)
+                                    Output_Data(Write_Pos) = 13
+                                    Write_Pos = Write_Pos + 1
+                                    ReDim Preserve Output_Data(Write_Pos)
+                                    Output_Data(Write_Pos) = 10
                                 Next I
                             End If
                         ElseIf byteCode1 = 10 Then
-                            Jj = Jj + 1
-                            Z1 = Z1 + 1
-                            ReDim Preserve Output_Data(Z1)
-                            Output_Data(Z1) = 13
-                            Z1 = Z1 + 1
-                            ReDim Preserve Output_Data(Z1)
-                            Output_Data(Z1) = 10
+                            Read_Pos = Read_Pos + 1
+                            Write_Pos = Write_Pos + 1
+                            ReDim Preserve Output_Data(Write_Pos)
+                            Output_Data(Write_Pos) = 13
+                            Write_Pos = Write_Pos + 1
+                            ReDim Preserve Output_Data(Write_Pos)
+                            Output_Data(Write_Pos) = 10
                         Else
-                            Z1 = Z1 + 1
-                            ReDim Preserve Output_Data(Z1)
-                            Output_Data(Z1) = 13
-                            Z1 = Z1 + 1
-                            ReDim Preserve Output_Data(Z1)
-                            Output_Data(Z1) = 10
+                            Write_Pos = Write_Pos + 1
+                            ReDim Preserve Output_Data(Write_Pos)
+                            Output_Data(Write_Pos) = 13
+                            Write_Pos = Write_Pos + 1
+                            ReDim Preserve Output_Data(Write_Pos)
+                            Output_Data(Write_Pos) = 10
                         End If
                     Else
-                        Z1 = Z1 + 1
-                        ReDim Preserve Output_Data(Z1)
-                        Output_Data(Z1) = byteData(Jj)
-                        Jj = Jj + 1
+                        Write_Pos = Write_Pos + 1
+                        ReDim Preserve Output_Data(Write_Pos)
+                        Output_Data(Write_Pos) = byteData(Read_Pos)
+                        Read_Pos = Read_Pos + 1
 
                     End If
 
