@@ -22,7 +22,7 @@ Module Module1
         Dim byteCode3 As Byte
         Dim Output_Data() As Byte
         Dim I As Integer
-        Dim FlagS As Boolean
+        Dim Found As Boolean
         Dim Read_Pos As Long
         Dim Write_Pos As Long
         Dim ShellObj As Object
@@ -174,12 +174,12 @@ Module Module1
                 ' byte other than tab. CR LF pairs are skipped as a unit. DEL and bytes 128 to 255
                 ' are accepted.
                 Read_Pos = 1
-                FlagS = False
+                Found = False
                 Do While Read_Pos <= byteData.Length - 1
                     byteCode = byteData(Read_Pos)
                     Select Case byteCode
                         Case 10
-                            FlagS = True
+                            Found = True
                             Exit Do
                         Case 13
                             ' AndAlso stops the lookahead at the last byte, so a CR at the end of
@@ -187,12 +187,12 @@ Module Module1
                             If Read_Pos + 1 <= byteData.Length - 1 AndAlso byteData(Read_Pos + 1) = 10 Then
                                 Read_Pos = Read_Pos + 1
                             Else
-                                FlagS = True
+                                Found = True
                                 Exit Do
                             End If
                         Case 9, 32 To 255
                         Case Else
-                            FlagS = True
+                            Found = True
                             Exit Do
                     End Select
                     Read_Pos = Read_Pos + 1
@@ -200,7 +200,7 @@ Module Module1
 
                 ' When nothing needs fixing, the run ends here with no output and no sound. Any
                 ' old _TEC and _PRO copies were already deleted above.
-                If FlagS = False Then
+                If Found = False Then
                     MsgBox("不正なコードはありませんでした。処理を中止します。", MsgBoxStyle.Information + MsgBoxStyle.MsgBoxSetForeground, "CRLF")
                     FSO = Nothing
                     End
@@ -250,9 +250,9 @@ Module Module1
                 End Using
 
                 ' The _PRO pass drops control bytes other than tab, CR and LF, and rewrites line
-                ' breaks using up to four bytes of lookahead. FlagS now records whether a
+                ' breaks using up to four bytes of lookahead. Found now records whether a
                 ' mixed-order break was found.
-                FlagS = False
+                Found = False
 
                 Read_Pos = 1
                 Write_Pos = 0
@@ -285,7 +285,7 @@ Module Module1
                         byteCode3 = byteData(Read_Pos + 3)
                     End If
 
-                    ' Dropped control bytes do not set FlagS.
+                    ' Dropped control bytes do not set Found.
                     If byteCode < 32 And byteCode <> 13 And byteCode <> 10 And byteCode <> 9 Then
 
                         Read_Pos = Read_Pos + 1
@@ -294,7 +294,7 @@ Module Module1
 
                         ' A run of up to four LFs becomes the same number of CR LF pairs, and
                         ' longer runs continue on the next pass. If the run ends in a CR, the LFs
-                        ' and that CR together yield a single CR LF and set FlagS. For example, LF
+                        ' and that CR together yield a single CR LF and set Found. For example, LF
                         ' LF CR becomes one CR LF.
                         Read_Pos = Read_Pos + 1
                         If byteCode1 = 10 Then
@@ -312,7 +312,7 @@ Module Module1
                                         Output_Data(Write_Pos) = 10
                                     Next I
                                 ElseIf byteCode3 = 13 Then
-                                    FlagS = True
+                                    Found = True
                                     Read_Pos = Read_Pos + 1
                                     Write_Pos = Write_Pos + 1
                                     ReDim Preserve Output_Data(Write_Pos)
@@ -331,7 +331,7 @@ Module Module1
                                     Next I
                                 End If
                             ElseIf byteCode2 = 13 Then
-                                FlagS = True
+                                Found = True
                                 Read_Pos = Read_Pos + 1
                                 Write_Pos = Write_Pos + 1
                                 ReDim Preserve Output_Data(Write_Pos)
@@ -350,7 +350,7 @@ Module Module1
                                 Next I
                             End If
                         ElseIf byteCode1 = 13 Then
-                            FlagS = True
+                            Found = True
                             Read_Pos = Read_Pos + 1
                             Write_Pos = Write_Pos + 1
                             ReDim Preserve Output_Data(Write_Pos)
@@ -371,7 +371,7 @@ Module Module1
 
                         ' A run of up to four CRs becomes that many CR LF pairs, and CR LF stays
                         ' one pair. If a run of two or more CRs ends in LF, the run and that LF
-                        ' yield a single CR LF and set FlagS. For example, CR CR LF becomes one CR
+                        ' yield a single CR LF and set Found. For example, CR CR LF becomes one CR
                         ' LF.
                         Read_Pos = Read_Pos + 1
                         If byteCode1 = 13 Then
@@ -389,7 +389,7 @@ Module Module1
                                         Output_Data(Write_Pos) = 10
                                     Next I
                                 ElseIf byteCode3 = 10 Then
-                                    FlagS = True
+                                    Found = True
                                     Read_Pos = Read_Pos + 1
                                     Write_Pos = Write_Pos + 1
                                     ReDim Preserve Output_Data(Write_Pos)
@@ -408,7 +408,7 @@ Module Module1
                                     Next I
                                 End If
                             ElseIf byteCode2 = 10 Then
-                                FlagS = True
+                                Found = True
                                 Read_Pos = Read_Pos + 1
                                 Write_Pos = Write_Pos + 1
                                 ReDim Preserve Output_Data(Write_Pos)
@@ -456,7 +456,7 @@ Module Module1
 
                 ' A file whose only faults were lone breaks or control bytes gets a _TEC copy but
                 ' no _PRO copy.
-                If FlagS = True Then
+                If Found = True Then
                     Using Fs As New IO.FileStream(Output_Path & "_PRO" & Ext, IO.FileMode.Create, IO.FileAccess.Write)
                         Fs.Write(Output_Data, 1, Output_Data.Length - 1)
                     End Using
