@@ -90,8 +90,8 @@ Module Module1
                 Write_Pos = 0
                 ReDim Output_Data(0)
 
-                ' Read_Pos is raised before use, so indices 1 to Length - 1 are read. An empty .edl file
-                ' yields an empty output.
+                ' Read_Pos is raised before use, so indices 1 to Length - 1 are read. An empty .edl
+                ' file yields an empty output.
                 Do While Read_Pos < byteData.Length - 1
                     Read_Pos = Read_Pos + 1
                     ' The top bit of every byte is cleared first. After that, CR becomes CR LF,
@@ -118,8 +118,8 @@ Module Module1
                 ' "list.edl.txt".
                 Output_Path = File_Path & ".txt"
                 Using Fs As New IO.FileStream(Output_Path, IO.FileMode.Create, IO.FileAccess.Write)
-                    ' Output_Data is also 1-based with slot 0 unused, so the write starts at offset 1
-                    ' and takes Length - 1 bytes. An empty result writes a zero-byte file.
+                    ' Output_Data is also 1-based with slot 0 unused, so the write starts at offset
+                    ' 1 and takes Length - 1 bytes. An empty result writes a zero-byte file.
                     Fs.Write(Output_Data, 1, Output_Data.Length - 1)
                 End Using
 
